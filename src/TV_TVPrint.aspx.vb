@@ -11,7 +11,7 @@ Public Class TV_TVPrint
     Protected WithEvents DivRightCloseButton As System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents DivTitle As System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents imgbtnclose As System.Web.UI.HtmlControls.HtmlImage
-    Protected WithEvents PrintAreaDiv As System.Web.UI.HtmlControls.HtmlGenericControl
+    Protected WithEvents PrintAreaDiv As New System.Web.UI.HtmlControls.HtmlGenericControl("div")
     Protected WithEvents frmPrintPreview As System.Web.UI.HtmlControls.HtmlForm
 
     Private _genfun As GenFunction = New GenFunction

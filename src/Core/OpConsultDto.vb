@@ -1,0 +1,5 @@
+Namespace Cylaza.Mediware.CAS.Core
+
+    Public Class OpConsultDto
+    End Class
+End Namespace
