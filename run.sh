@@ -4,8 +4,8 @@
 set -euo pipefail
 cd "$(dirname "$0")"
 R=$PWD D=$PWD/.run
-command -v fastcgi-mono-server4 mcs nginx mariadbd >/dev/null && [ -f /usr/share/javascript/jquery-ui/jquery-ui.min.js ] || {
-    apt-get update && apt-get install -y mono-devel mono-fastcgi-server4 nginx-light mariadb-server libjs-jquery libjs-jquery-ui; }
+which fastcgi-mono-server4 mcs nginx mariadbd >/dev/null && [ -f /usr/share/javascript/jquery-ui/jquery-ui.min.js ] || {
+    apt-get update && DEBIAN_FRONTEND=noninteractive apt-get install -y mono-devel mono-fastcgi-server4 nginx-light mariadb-server libjs-jquery libjs-jquery-ui; }
 stop() { pkill -f "$D/" || true; pkill -f "/applications=/:$R/src" || true; sleep 1; }
 stop
 mkdir -p "$D"
