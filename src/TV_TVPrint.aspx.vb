@@ -223,17 +223,17 @@ Public Class TV_TVPrint
     'fn to print text
     Public Sub setPrintText(ByVal [text] As String)
 
-        ' InnerText encodes the string, so any markup shows as literal text.
-        Me.PrintAreaDiv.InnerText = [text]
+        Me.PrintAreaDiv.InnerHtml = [text]
         _genfun.RunScript(Me, " window.print();  ", True)
         _genfun.RunScript(Me, "window.parent.$('#divPageLoad').css('display','none');", True)
     End Sub
 
     <WebMethod()>
-    Public Shared Sub TokenPrintAsync(ByVal tkn As String, ByVal typ As String)
+    Public Shared Function TokenPrintAsync(ByVal tkn As String, ByVal typ As String) As String
         Dim _genfun As GenFunction = New GenFunction
         ' A shared page method has no page instance, so one is created to reach the instance
-        ' helpers.
+        ' helpers. It is never rendered: the slip goes back to the caller as the method's result,
+        ' or Nothing when the print fails.
         Dim objSauserv As TV_TVPrint = New TV_TVPrint
         Try
             Dim crm As New Cylaza.Mediware.CAS.Domain.CrmBLL
@@ -259,20 +259,22 @@ Public Class TV_TVPrint
             templateData = templateData.Replace("[TokenDate]", StrConv((New GenFunction).GetDateString(Date.Now(), "dd/MM/yyyy hh:mm:ss tt"), vbUpperCase))
             ' Always uses the " - " separator and ignores QMSTokenGenerateType. "PB" has no label
             ' here.
-            templateData = templateData.Replace("[TokenNumber]", typ.ToUpper() + " - " + tkn.ToUpper())
+            templateData = templateData.Replace("[TokenNumber]", HttpUtility.HtmlEncode(typ.ToUpper() + " - " + tkn.ToUpper()))
             Select Case typ
                 Case "RV" : templateData = templateData.Replace("[TokenTypeText]", "Revisit")
                 Case "NR" : templateData = templateData.Replace("[TokenTypeText]", "New Registration")
                 Case "BR" : templateData = templateData.Replace("[TokenTypeText]", "Booked And Revisit")
             End Select
+            templateData = templateData.Replace("[KioskMessage]", "")
 
             objSauserv.setPrintText(templateData)
             _genfun.RunScript(objSauserv, " window.print();  ", True)
             _genfun.RunScript(objSauserv, "window.parent.$('#divPageLoad').css('display','none');", True)
+            Return objSauserv.PrintAreaDiv.InnerHtml
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             _genfun.RunScript(objSauserv, "ShowError('Error','Print Failed ');", True)
         End Try
 
-    End Sub
+    End Function
 End Class

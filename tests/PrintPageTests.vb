@@ -9,6 +9,11 @@ Public Class PrintPageTests
         Return Site.GetStringAsync("TV_TVPrint.aspx?" & query).Result
     End Function
 
+    Private Shared Function PostToken(ByVal json As String) As Text.Json.JsonElement
+        Dim response = Site.PostAsync("TV_TVPrint.aspx/TokenPrintAsync", New StringContent(json, Text.Encoding.UTF8, "application/json")).Result
+        Return Text.Json.JsonDocument.Parse(response.Content.ReadAsStringAsync().Result).RootElement.GetProperty("d")
+    End Function
+
     Private Shared Function LogLength() As Long
         Return If(File.Exists(LogPath), New FileInfo(LogPath).Length, 0)
     End Function
@@ -68,13 +73,16 @@ Public Class PrintPageTests
     End Sub
 
     <Fact>
-    Public Sub PageMethodBuildsTheSlipAndLogsOnlyAFailure()
+    Public Sub PageMethodAnswersWithTheSlipAndLogsOnlyAFailure()
         Dim before As Long = LogLength()
-        Dim response = Site.PostAsync("TV_TVPrint.aspx/TokenPrintAsync", New StringContent("{""tkn"":""7"",""typ"":""NR""}", Text.Encoding.UTF8, "application/json")).Result
-        Assert.Equal("{""d"":null}", response.Content.ReadAsStringAsync().Result)
+        Dim slip As Text.Json.JsonElement = PostToken("{""tkn"":""7"",""typ"":""NR""}")
+        Assert.Contains("<h3>City Hospital</h3>", slip.GetString())
+        Assert.Contains("<h4>New Registration</h4>", slip.GetString())
+        Assert.Contains("<h1>NR - 7</h1>", slip.GetString())
+        Assert.DoesNotContain("[KioskMessage]", slip.GetString())
         Assert.Equal(before, LogLength())
 
-        Site.PostAsync("TV_TVPrint.aspx/TokenPrintAsync", New StringContent("{""tkn"":null,""typ"":""NR""}", Text.Encoding.UTF8, "application/json")).Wait()
+        Assert.Equal(Text.Json.JsonValueKind.Null, PostToken("{""tkn"":null,""typ"":""NR""}").ValueKind)
         Assert.True(LogLength() > before)
     End Sub
 
