@@ -9,9 +9,10 @@ Public Class PrintPageTests
         Return Site.GetStringAsync("TV_TVPrint.aspx?" & query).Result
     End Function
 
-    Private Shared Function PostToken(ByVal json As String) As Text.Json.JsonElement
+    ' The page method's answer, "d", as a string: Nothing when it is null.
+    Private Shared Function PostToken(ByVal json As String) As String
         Dim response = Site.PostAsync("TV_TVPrint.aspx/TokenPrintAsync", New StringContent(json, Text.Encoding.UTF8, "application/json")).Result
-        Return Text.Json.JsonDocument.Parse(response.Content.ReadAsStringAsync().Result).RootElement.GetProperty("d")
+        Return Text.Json.JsonDocument.Parse(response.Content.ReadAsStringAsync().Result).RootElement.GetProperty("d").GetString()
     End Function
 
     Private Shared Function LogLength() As Long
@@ -75,14 +76,14 @@ Public Class PrintPageTests
     <Fact>
     Public Sub PageMethodAnswersWithTheSlipAndLogsOnlyAFailure()
         Dim before As Long = LogLength()
-        Dim slip As Text.Json.JsonElement = PostToken("{""tkn"":""7"",""typ"":""NR""}")
-        Assert.Contains("<h3>City Hospital</h3>", slip.GetString())
-        Assert.Contains("<h4>New Registration</h4>", slip.GetString())
-        Assert.Contains("<h1>NR - 7</h1>", slip.GetString())
-        Assert.DoesNotContain("[KioskMessage]", slip.GetString())
+        Dim slip As String = PostToken("{""tkn"":""7"",""typ"":""NR""}")
+        Assert.Contains("<h3>City Hospital</h3>", slip)
+        Assert.Contains("<h4>New Registration</h4>", slip)
+        Assert.Contains("<h1>NR - 7</h1>", slip)
+        Assert.DoesNotContain("[KioskMessage]", slip)
         Assert.Equal(before, LogLength())
 
-        Assert.Equal(Text.Json.JsonValueKind.Null, PostToken("{""tkn"":null,""typ"":""NR""}").ValueKind)
+        Assert.Null(PostToken("{""tkn"":null,""typ"":""NR""}"))
         Assert.True(LogLength() > before)
     End Sub
 
