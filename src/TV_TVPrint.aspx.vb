@@ -234,7 +234,7 @@ Public Class TV_TVPrint
         ' A shared page method has no page instance, so one is created to reach the instance
         ' helpers. It is never rendered: the slip goes back to the caller as the method's result,
         ' or Nothing when the print fails.
-        Dim objSauserv As TV_TVPrint = New TV_TVPrint
+        Dim objPrintPage As TV_TVPrint = New TV_TVPrint
         Try
             Dim crm As New Cylaza.Mediware.CAS.Domain.CrmBLL
             Dim dt As New DataTable
@@ -254,7 +254,7 @@ Public Class TV_TVPrint
             sr.Close()
 
             '------Pass all paramaters----- 
-            IsPrinted = objSauserv.HospitalInformationIncReport(templateData, "P")
+            IsPrinted = objPrintPage.HospitalInformationIncReport(templateData, "P")
 
             templateData = templateData.Replace("[TokenDate]", StrConv((New GenFunction).GetDateString(Date.Now(), "dd/MM/yyyy hh:mm:ss tt"), vbUpperCase))
             ' Always uses the " - " separator and ignores QMSTokenGenerateType. "PB" has no label
@@ -267,13 +267,13 @@ Public Class TV_TVPrint
             End Select
             templateData = templateData.Replace("[KioskMessage]", "")
 
-            objSauserv.setPrintText(templateData)
-            _genfun.RunScript(objSauserv, " window.print();  ", True)
-            _genfun.RunScript(objSauserv, "window.parent.$('#divPageLoad').css('display','none');", True)
-            Return objSauserv.PrintAreaDiv.InnerHtml
+            objPrintPage.setPrintText(templateData)
+            _genfun.RunScript(objPrintPage, " window.print();  ", True)
+            _genfun.RunScript(objPrintPage, "window.parent.$('#divPageLoad').css('display','none');", True)
+            Return objPrintPage.PrintAreaDiv.InnerHtml
         Catch ex As Exception
             _genfun.AddToLogFile("Method : " & MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
-            _genfun.RunScript(objSauserv, "ShowError('Error','Print Failed ');", True)
+            _genfun.RunScript(objPrintPage, "ShowError('Error','Print Failed ');", True)
         End Try
 
     End Function
