@@ -129,7 +129,7 @@ Public Class TV_TVPrint
             ' typ "nr", tkn "12" gives "NR12".
             tkngentype = _genfun.GetConfiguration("QMSTokenGenerateType")
             ' Uppercasing turns the lowercase am/pm marker from "tt" into AM/PM.
-            templateData = templateData.Replace("[TokenDate]", StrConv((New GenFunction).GetDateString(Date.Now(), "dd/MM/yyyy hh:mm:ss tt"), vbUpperCase))
+            templateData = templateData.Replace("[TokenDate]", StrConv(_genfun.GetDateString(Date.Now(), "dd/MM/yyyy hh:mm:ss tt"), vbUpperCase))
             If tkngentype = "S" Or tkngentype = "SVI" Then
                 ' A missing TokenNo makes tkn Nothing, so ToUpper throws and the catch shows
                 ' "Print Failed".
@@ -180,7 +180,6 @@ Public Class TV_TVPrint
         Dim hospadd As String = ""
         Dim ObjOPConsultDto As New Cylaza.Mediware.CAS.Core.OpConsultDto
         Dim bllOPConsult As New Cylaza.Mediware.CAS.Domain.OpConsultBLL
-        dtHospital = New DataTable
         Dim objHosp As New Cylaza.Mediware.CAS.Domain.HospitalBLL
         dtHospital = objHosp.RetrieveAsDt()
         Dim bllpatientdetails As New Cylaza.Mediware.CAS.Domain.PatientBLL
@@ -256,7 +255,7 @@ Public Class TV_TVPrint
             '------Pass all paramaters----- 
             IsPrinted = objPrintPage.HospitalInformationIncReport(templateData, "P")
 
-            templateData = templateData.Replace("[TokenDate]", StrConv((New GenFunction).GetDateString(Date.Now(), "dd/MM/yyyy hh:mm:ss tt"), vbUpperCase))
+            templateData = templateData.Replace("[TokenDate]", StrConv(_genfun.GetDateString(Date.Now(), "dd/MM/yyyy hh:mm:ss tt"), vbUpperCase))
             ' Always uses the " - " separator and ignores QMSTokenGenerateType. "PB" has no label
             ' here.
             templateData = templateData.Replace("[TokenNumber]", HttpUtility.HtmlEncode(typ.ToUpper() + " - " + tkn.ToUpper()))
