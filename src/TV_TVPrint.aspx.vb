@@ -220,9 +220,9 @@ Public Class TV_TVPrint
 
     End Function
     'fn to print text
-    Public Sub setPrintText(ByVal [text] As String)
+    Public Sub setPrintText(ByVal text As String)
 
-        Me.PrintAreaDiv.InnerHtml = [text]
+        Me.PrintAreaDiv.InnerHtml = text
         _genfun.RunScript(Me, " window.print();  ", True)
         _genfun.RunScript(Me, "window.parent.$('#divPageLoad').css('display','none');", True)
     End Sub
